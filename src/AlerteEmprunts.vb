@@ -11,6 +11,11 @@ Public Class AlerteEmprunts
     ''' </summary>
     Private Const FICHIER_DERNIER_ENVOI As String = "lastsend.txt"
 
+    ' --- Démarrage du programme : lance le traitement du jour ---
+    Public Shared Sub Main()
+        Call New AlerteEmprunts().LancerTraitement()
+    End Sub
+
     ''' <summary>
     ''' The date is written only after EnvoyerAlertes returns, so if an exception interrupts
     ''' sending, the next run sends to everyone again.
@@ -178,7 +183,7 @@ Public Class AlerteEmprunts
 
         For Each h In entetes
             Dim cell As New iTextSharp.text.pdf.PdfPCell(New iTextSharp.text.Phrase(h, iTextSharp.text.FontFactory.GetFont("Arial", 12, iTextSharp.text.Font.BOLD)))
-            cell.BackgroundColor = iTextSharp.text.BaseColor.LIGHT_GRAY
+            cell.BackgroundColor = iTextSharp.text.BaseColor.LightGray
             table.AddCell(cell)
         Next
 
@@ -242,6 +247,8 @@ Public Class AlerteEmprunts
         m.To.Add(dest)
         m.Subject = sujet
         m.IsBodyHtml = True
+        ' An empty Body, not Nothing, makes Mono write the HTML view as a MIME part beside the PDF.
+        m.Body = ""
 
         ' --- Crée la body HTML ---
         Dim htmlView As AlternateView =
