@@ -271,6 +271,9 @@ Public Class AlerteEmprunts
         End If
 
         smtp.Send(m)
+        ' Releases the PDF and logo files and closes the SMTP connection.
+        m.Dispose()
+        smtp.Dispose()
 
     End Sub
 
